@@ -71,5 +71,5 @@ for i in $(seq 60); do curl -sf -o /dev/null "$URL" && break; sleep 2; done
 echo "KDS Setting: $URL"
 
 if [ "$1" = test ]; then
-  KDS_URL=$URL dotnet test tests/Tests.vbproj -nologo
+  KDS_URL=http://127.0.0.1:$PORT dotnet test tests/Tests.vbproj -nologo
 fi

@@ -897,9 +897,9 @@ Public Class Preferences_settingKDS
             Exit Sub
         End Try
 
-        dvUpdateText.InnerHtml = "Updated " & curDateValue.ToString("F") & "<hr size=""0"">"
-
         DisplayKDSProductSetting()
+
+        dvUpdateText.InnerHtml = "Updated " & curDateValue.ToString("F") & "<hr size=""0"">"
 
 
     End Sub
