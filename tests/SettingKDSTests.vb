@@ -52,7 +52,7 @@ Public Class SettingKDSTests
 
     <Fact>
     Public Sub TickingAListLoadsTheNext()
-        Seed()
+        Seed("INSERT INTO Product VALUES (34, 20, 'P5', 'Old Dish', 1)")
         Dim page As New PageBrowser()
         page.Tick("chkbProductGroup", "10")
         Assert.Contains(">D2:Rice<", page.Html)
@@ -60,6 +60,7 @@ Public Class SettingKDSTests
         page.Tick("chkbProductDept", "20")
         Assert.Contains(">P2:Tom Yum<", page.Html)
         Assert.DoesNotContain("Fried Rice", page.Html)
+        Assert.DoesNotContain("Old Dish", page.Html)
         page.SetField("chkSelAllProductDept", "on")
         page.Post("chkSelAllProductDept")
         Assert.Equal({"20"}, page.Values("chkbProductDept$0"))
