@@ -24,20 +24,23 @@ Namespace POSBackOfficeReport
 
     End Class
 
-    'includeDeleted: False leaves out the rows marked Deleted. An ID list is comma-separated, e.g. "3, 5".
+    'An ID list is comma-separated, e.g. "3, 5".
     Public Class ReportShareSQL
 
+        'The product groups that the shop sells; includeDeleted: False leaves out the deleted ones.
         Public Shared Function ListProductGroupByGroupOfShop(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
                                                              ByVal shopID As Integer, ByVal includeDeleted As Boolean) As DataTable
             Return ListItems(dbUtil, objCnn, "ProductGroup", _
                              "ProductGroupID IN (SELECT ProductGroupID FROM ProductGroupShop WHERE ProductLevelID = @p0)", shopID, includeDeleted)
         End Function
 
+        'The departments of the groups; includeDeleted: False leaves out the deleted ones.
         Public Shared Function ListProductDeptByProductGroup(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
                                                              ByVal productGroupIDs As String, ByVal includeDeleted As Boolean) As DataTable
             Return ListItems(dbUtil, objCnn, "ProductDept", "FIND_IN_SET(ProductGroupID, @p0)", productGroupIDs.Replace(" ", ""), includeDeleted)
         End Function
 
+        'The products of the departments; includeDeleted: False leaves out the deleted ones.
         Public Shared Function ListProductByProductDept(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
                                                         ByVal productDeptIDs As String, ByVal includeDeleted As Boolean) As DataTable
             Return ListItems(dbUtil, objCnn, "Product", "FIND_IN_SET(ProductDeptID, @p0)", productDeptIDs.Replace(" ", ""), includeDeleted)
