@@ -1,6 +1,9 @@
 'The page's jobs, driven over HTTP in the running host on data that each test puts into MariaDB.
 Public Class SettingKDSTests
     Const Setting As String = "INSERT INTO KDSProductSetting (ProductID, ShopID, KDSStep, KDSID, PrinterID, DelayMinute, WarningTime, CriticalTime, InsertDate) VALUES "
+    'Product 30's steps 1 and 2 and summary in shop 1, and two steps in shop 2.
+    Const Product30Settings As String = Setting & "(30, 1, 1, 1, 1, 2, 6, 12, '2026-01-02 03:04:05'), (30, 1, 2, 2, -1, 2, 6, 12, NULL), (30, 1, 100, 3, 2, 2, 6, 12, NULL), " &
+             "(30, 2, 1, 3, 2, 9, 9, 9, NULL), (30, 2, 2, 3, 2, 9, 9, 9, NULL)"
     Const Stored As String = "SELECT ProductID, KDSStep, KDSID, PrinterID, DelayMinute, WarningTime, CriticalTime FROM KDSProductSetting WHERE ShopID = "
 
     'Products 30 and 31 of department 20, ticked by product.
@@ -88,8 +91,7 @@ Public Class SettingKDSTests
 
     <Fact>
     Public Sub DisplayDataByProductDeptAndGroup()
-        Seed(Setting & "(30, 1, 1, 1, 1, 2, 6, 12, '2026-01-02 03:04:05'), (30, 1, 2, 2, -1, 2, 6, 12, NULL), (30, 1, 100, 3, 2, 2, 6, 12, NULL), " &
-             "(30, 2, 1, 3, 2, 9, 9, 9, NULL), (30, 2, 2, 3, 2, 9, 9, 9, NULL)")
+        Seed(Product30Settings)
         Dim page As New PageBrowser()
         page.Post(button:="cmdDisplayData")
         Assert.False(page.Shows("cmdSaveData"))
@@ -127,8 +129,7 @@ Public Class SettingKDSTests
 
     <Fact>
     Public Sub SaveByProduct()
-        Seed(Setting & "(30, 1, 1, 1, 1, 2, 6, 12, '2026-01-02 03:04:05'), (30, 1, 2, 2, -1, 2, 6, 12, NULL), (30, 1, 100, 3, 2, 2, 6, 12, NULL), " &
-             "(30, 2, 1, 3, 2, 9, 9, 9, NULL), (30, 2, 2, 3, 2, 9, 9, 9, NULL)")
+        Seed(Product30Settings)
         Dim page As PageBrowser = OpenWithProducts()
         page.SetField("cboKDSStep", "2")
         page.Post(button:="cmdDisplayData")
