@@ -161,7 +161,7 @@ Public Class Preferences_settingKDS
                 End If
 
             Catch ex As Exception
-
+                dvErrorMsg.InnerHtml = ex.ToString
             End Try
         Else
             dvAccessDenied.InnerText = "Access Denied."

@@ -28,6 +28,14 @@ Public Class SettingKDSTests
         Assert.Equal({"optSetByProduct"}, page.Values("SetKDSBy"))
         Assert.Contains(">G1:Food<", page.Html)
         Assert.Contains(">G2:Drink<", page.Html)
+
+        'A database that fails while the page loads is reported, not dropped.
+        Run("RENAME TABLE KDSProductSetting TO KDSProductSettingAway")
+        Try
+            Assert.Matches("id=""dvErrorMsg""[^>]*>[^<]*KDSProductSetting' doesn't exist", New PageBrowser().Html)
+        Finally
+            Run("RENAME TABLE KDSProductSettingAway TO KDSProductSetting")
+        End Try
     End Sub
 
     <Fact>
