@@ -930,7 +930,7 @@ Public Class Preferences_settingKDS
 
     Private Sub LoadProductGroupToCheckBoxList()
         Dim productGroupShop As String
-        Dim productGroupList, productGroupDt, productGroupShopdt As DataTable
+        Dim productGroupList, productGroupDt As DataTable
         Dim productGroupDr As DataRow
         Dim i, t As Integer
         Dim selectedArr() As String
@@ -940,12 +940,12 @@ Public Class Preferences_settingKDS
         productGroupList.Columns.Add("ProductGroupID", GetType(Integer))
 
         productGroupShop = cboShopName.SelectedItem.Value
-        productGroupShopdt = ReportShareSQL.ListProductGroupByGroupOfShop(dbUtil, objCnn, productGroupShop, False)
+        productGroupDt = ReportShareSQL.ListProductGroupByGroupOfShop(dbUtil, objCnn, productGroupShop, False)
 
-        For i = 0 To productGroupShopdt.Rows.Count - 1
+        For i = 0 To productGroupDt.Rows.Count - 1
             productGroupDr = productGroupList.NewRow
-            productGroupDr("ProductGroupName") = productGroupShopdt.Rows(i)("ProductGroupCode") & ":" & productGroupShopdt.Rows(i)("ProductGroupName")
-            productGroupDr("ProductGroupID") = productGroupShopdt.Rows(i)("ProductGroupID")
+            productGroupDr("ProductGroupName") = productGroupDt.Rows(i)("ProductGroupCode") & ":" & productGroupDt.Rows(i)("ProductGroupName")
+            productGroupDr("ProductGroupID") = productGroupDt.Rows(i)("ProductGroupID")
             productGroupList.Rows.Add(productGroupDr)
         Next
 
@@ -983,10 +983,10 @@ Public Class Preferences_settingKDS
     End Sub
 
     Private Sub LoadProductDeptToCheckBoxList()
-        Dim sSql, strProductGroupID As String
-        Dim productDeptList, productDeptDt, productGroup As DataTable
+        Dim strProductGroupID As String
+        Dim productDeptList, productDeptDt As DataTable
         Dim productDeptDr As DataRow
-        Dim i, k, t, rows, colms As Integer
+        Dim i, k, t As Integer
         Dim selectedArr() As String
 
         strProductGroupID = ""
@@ -1005,13 +1005,13 @@ Public Class Preferences_settingKDS
         productDeptList.Columns.Add("ProductDeptName", GetType(String))
         productDeptList.Columns.Add("ProductDeptID", GetType(Integer))
 
-        productGroup = ReportShareSQL.ListProductDeptByProductGroup(dbUtil, objCnn, strProductGroupID, False)
+        productDeptDt = ReportShareSQL.ListProductDeptByProductGroup(dbUtil, objCnn, strProductGroupID, False)
 
 
-        For i = 0 To productGroup.Rows.Count - 1
+        For i = 0 To productDeptDt.Rows.Count - 1
             productDeptDr = productDeptList.NewRow
-            productDeptDr("ProductDeptName") = productGroup.Rows(i)("ProductDeptCode") & ":" & productGroup.Rows(i)("ProductDeptName")
-            productDeptDr("ProductDeptID") = productGroup.Rows(i)("ProductDeptID")
+            productDeptDr("ProductDeptName") = productDeptDt.Rows(i)("ProductDeptCode") & ":" & productDeptDt.Rows(i)("ProductDeptName")
+            productDeptDr("ProductDeptID") = productDeptDt.Rows(i)("ProductDeptID")
             productDeptList.Rows.Add(productDeptDr)
         Next
 
@@ -1047,10 +1047,10 @@ Public Class Preferences_settingKDS
 
     End Sub
     Private Sub LoadProductToCheckBoxList()
-        Dim sSql, strProductDeptID As String
-        Dim productList, productDt, productDept As DataTable
+        Dim strProductDeptID As String
+        Dim productList, productDt As DataTable
         Dim productDr As DataRow
-        Dim i, k, t, rows, colms As Integer
+        Dim i, k, t As Integer
         Dim selectedArr() As String
 
         strProductDeptID = ""
@@ -1069,12 +1069,12 @@ Public Class Preferences_settingKDS
         productList.Columns.Add("ProductName", GetType(String))
         productList.Columns.Add("ProductID", GetType(Integer))
 
-        productDept = ReportShareSQL.ListProductByProductDept(dbUtil, objCnn, strProductDeptID, False)
+        productDt = ReportShareSQL.ListProductByProductDept(dbUtil, objCnn, strProductDeptID, False)
 
-        For i = 0 To productDept.Rows.Count - 1
+        For i = 0 To productDt.Rows.Count - 1
             productDr = productList.NewRow
-            productDr("ProductName") = productDept.Rows(i)("ProductCode") & ":" & productDept.Rows(i)("ProductName")
-            productDr("ProductID") = productDept.Rows(i)("ProductID")
+            productDr("ProductName") = productDt.Rows(i)("ProductCode") & ":" & productDt.Rows(i)("ProductName")
+            productDr("ProductID") = productDt.Rows(i)("ProductID")
             productList.Rows.Add(productDr)
         Next
 
