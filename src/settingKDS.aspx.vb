@@ -276,11 +276,11 @@ Public Class Preferences_settingKDS
 
     Private Sub DisplayKDSProductSetting()
         Dim selKDSID As Integer
-        Dim dtKDSSetting, dtKDSData As DataTable
+        Dim dtKDSSetting As DataTable
         Dim dtPrinter As DataTable = KDSSettingSQL.ListAllPrinter(dbUtil, objCnn)
         Dim dtKDS As DataTable = KDSSettingSQL.ListAllComputerKDSID(dbUtil, objCnn)
-        Dim i, selectBy, productID, AutoKDSID As Integer
-        Dim strSql, strProductID, sButtonString As String
+        Dim i, selectBy, AutoKDSID As Integer
+        Dim strProductID, sButtonString As String
         Dim sRowString As String
         Dim kdsRowData() As DataRow
         Dim kdsID, printerID As Integer
@@ -614,10 +614,9 @@ Public Class Preferences_settingKDS
         Dim updateKDSData As UpdateKDSProductSetting_Data
         Dim updateKDSStepData As UpdateKDSStepSetting_Data
         Dim terminalArr, delayValueArr() As String
-        Dim valueArr() As String
         Dim kdsStepNo As Integer
         Dim value As String
-        Dim kdsIDArr, kDSPrinterArr, kDSIDInsertDateArr, criticalTimeArr, warningTimeArr, delayTimeArr As String()
+        Dim kdsIDArr, kDSPrinterArr, kDSIDInsertDateArr, criticalTimeArr, warningTimeArr As String()
         Dim cboKDSID_SummaryArr, cboKDSPrinter_SummaryArr, hdKDSInsertDate_SummaryArr As String()
         Dim i, j As Integer
 
@@ -760,16 +759,12 @@ Public Class Preferences_settingKDS
 
         Dim dtProductValidForUpdate As DataTable
         Dim i, k, j As Integer
-        Dim strSql, sRowString, sInsertDate, kdsInsertDate, sCommand, sTableName, strProductID As String
+        Dim sInsertDate, kdsInsertDate, strProductID As String
         Dim stb As New StringBuilder
         Dim tempValue As String
-        Dim delayTimeValueArr() As Object
         Dim updateKDSProductID() As String
         Dim transaction As MySqlTransaction
-        Dim ln, tempInt As Int32
-        Dim iMain, ln2 As Long
         Dim productValid() As DataRow
-        Dim bln As Boolean
         Dim updateKDSProductList As List(Of UpdateKDSProductSetting_Data)
         Dim updateKDSData As UpdateKDSProductSetting_Data
         Dim updateKDSStepData As UpdateKDSStepSetting_Data
