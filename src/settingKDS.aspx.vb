@@ -83,12 +83,12 @@ Public Class Preferences_settingKDS
             KDSStepDataList = New List(Of UpdateKDSStepSetting_Data)
         End Sub
 
-        Public Shared Function NewKDSIDData(ByVal productID As Integer, ByVal delayTime As Integer, ByVal warningTime As Integer, ByVal critiCalTime As Integer) As UpdateKDSProductSetting_Data
+        Public Shared Function NewKDSProductData(ByVal productID As Integer, ByVal delayTime As Integer, ByVal warningTime As Integer, ByVal criticalTime As Integer) As UpdateKDSProductSetting_Data
             Dim kdsData As New UpdateKDSProductSetting_Data
             kdsData.ProductID = productID
             kdsData.DelayTime = delayTime
             kdsData.WarningTime = warningTime
-            kdsData.CriticalTime = critiCalTime
+            kdsData.CriticalTime = criticalTime
 
             Return kdsData
         End Function
@@ -146,7 +146,7 @@ Public Class Preferences_settingKDS
 
             Try
                 objCnn = dbUtil.EstablishConnection()
-                SetLangaugeDataTable()
+                SetLanguageDataTable()
 
                 If Not Page.IsPostBack Then
                     SetTextInLabel()
@@ -172,7 +172,7 @@ Public Class Preferences_settingKDS
     ByVal e As System.EventArgs) Handles Me.Unload
         objCnn.Close()
     End Sub
-    Private Sub SetLangaugeDataTable()
+    Private Sub SetLanguageDataTable()
 
         Dim strLangNo As String
         Dim LangNo As Integer
@@ -275,11 +275,11 @@ Public Class Preferences_settingKDS
     End Sub
 
     Private Sub DisplayKDSProductSetting()
-        Dim selKDSID As Integer
+        Dim kdsStep As Integer
         Dim dtKDSSetting As DataTable
         Dim dtPrinter As DataTable = KDSSettingSQL.ListAllPrinter(dbUtil, objCnn)
         Dim dtKDS As DataTable = KDSSettingSQL.ListAllComputerKDSID(dbUtil, objCnn)
-        Dim i, selectBy, AutoKDSID As Integer
+        Dim i, selectBy, rowNo As Integer
         Dim strProductID, sButtonString As String
         Dim sRowString As String
         Dim kdsRowData() As DataRow
@@ -374,8 +374,8 @@ Public Class Preferences_settingKDS
 
         For i = 0 To dtKDSSetting.Rows.Count - 1
             If dtKDSSetting.Rows(i)("AlreadyProcess") = 0 Then
-                AutoKDSID = AutoKDSID + 1
-                sButtonString = "<tr><td align=""center"">" & AutoKDSID & ".<input type=""hidden"" id=""hdKDSProductID_" & i _
+                rowNo = rowNo + 1
+                sButtonString = "<tr><td align=""center"">" & rowNo & ".<input type=""hidden"" id=""hdKDSProductID_" & i _
                                                             & """ name=""hdKDSProductID"" " _
                                 & " value=""" & dtKDSSetting.Rows(i)("ProductID") & """ /></td>"
                 stb.Append(sButtonString)
@@ -425,9 +425,9 @@ Public Class Preferences_settingKDS
                 stb.Append(sButtonString)
 
                 For t = 0 To selKDSStep.Value - 1
-                    selKDSID = CInt(t + 1)
+                    kdsStep = CInt(t + 1)
                     kdsRowData = dtKDSSetting.Select("ProductID = " & dtKDSSetting.Rows(i)("ProductID") _
-                                                    & " AND KDSStep = " & selKDSID _
+                                                    & " AND KDSStep = " & kdsStep _
                                                     & " AND AlreadyProcess = 0 ")
 
                     stb.Append("<td align=""center"" valign=""top"" >")
@@ -454,12 +454,12 @@ Public Class Preferences_settingKDS
                         End If
 
 
-                        sRowString = sRowString & CreateSelectElementForKDSID("cboKDSKD_Step" & selKDSID & "_" & j, dtKDS, kdsID) _
+                        sRowString = sRowString & CreateSelectElementForKDSID("cboKDSKD_Step" & kdsStep & "_" & j, dtKDS, kdsID) _
                                                 & "<br>" _
-                                                & CreateSelectElementForKDSPrinter("cboKDSPrinter_Step" & selKDSID & "_" & j, dtPrinter, printerID)
+                                                & CreateSelectElementForKDSPrinter("cboKDSPrinter_Step" & kdsStep & "_" & j, dtPrinter, printerID)
                         stb.Append(sRowString)
-                        sRowString = "<input type=""hidden"" id=""hdKDSInsertDate_" & selKDSID _
-                                                    & """ name=""hdKDSInsertDate_Step" & selKDSID & "_" & j & """ " _
+                        sRowString = "<input type=""hidden"" id=""hdKDSInsertDate_" & kdsStep _
+                                                    & """ name=""hdKDSInsertDate_Step" & kdsStep & "_" & j & """ " _
                                                     & " value=""" & kdsInsertDate & """ />"
                         stb.Append(sRowString)
 
@@ -557,16 +557,16 @@ Public Class Preferences_settingKDS
     Private Function CreateSelectElementForKDSID(ByVal selectControlName As String, ByVal dtKDS As DataTable, ByVal selKDSID As Integer) As String
 
         Dim stb As New StringBuilder
-        Dim sRowString, sSelected, tblgName As String
+        Dim sRowString, sSelected, computerName As String
         Dim i As Integer
 
         stb.Append("<select name='" & selectControlName & "' style=""width: 100px;"">")
 
-        tblgName = "No KDS"
-        stb.Append("<option value='-99'>" & tblgName & "</option>")
+        computerName = "No KDS"
+        stb.Append("<option value='-99'>" & computerName & "</option>")
 
         For i = 0 To dtKDS.Rows.Count - 1
-            tblgName = dtKDS.Rows(i)("ComputerName")
+            computerName = dtKDS.Rows(i)("ComputerName")
 
             If selKDSID = dtKDS.Rows(i)("KDSID") Then
                 sSelected = "selected"
@@ -574,7 +574,7 @@ Public Class Preferences_settingKDS
                 sSelected = ""
             End If
 
-            sRowString = "<option value='" & dtKDS.Rows(i)("KDSID") & "' " & sSelected & " >" & tblgName & "</option>"
+            sRowString = "<option value='" & dtKDS.Rows(i)("KDSID") & "' " & sSelected & " >" & computerName & "</option>"
 
             stb.Append(sRowString)
         Next
@@ -613,7 +613,7 @@ Public Class Preferences_settingKDS
     Private Function PrepareKDSProductSettingForUpdate(ByVal updateKDSProductID() As String, ByRef updateKDSProductList As List(Of UpdateKDSProductSetting_Data)) As Boolean
         Dim updateKDSData As UpdateKDSProductSetting_Data
         Dim updateKDSStepData As UpdateKDSStepSetting_Data
-        Dim terminalArr, delayValueArr() As String
+        Dim fieldSuffix, delayValueArr() As String
         Dim kdsStepNo As Integer
         Dim value As String
         Dim kdsIDArr, kDSPrinterArr, kDSIDInsertDateArr, criticalTimeArr, warningTimeArr As String()
@@ -675,7 +675,7 @@ Public Class Preferences_settingKDS
                 criticalTimeArr(i) = 0
             End If
 
-            updateKDSData = UpdateKDSProductSetting_Data.NewKDSIDData(CInt(updateKDSProductID(i)), CInt(delayValueArr(i)), CInt(warningTimeArr(i)), CInt(criticalTimeArr(i)))
+            updateKDSData = UpdateKDSProductSetting_Data.NewKDSProductData(CInt(updateKDSProductID(i)), CInt(delayValueArr(i)), CInt(warningTimeArr(i)), CInt(criticalTimeArr(i)))
 
             updateKDSProductList.Add(updateKDSData)
 
@@ -686,26 +686,26 @@ Public Class Preferences_settingKDS
                 updateKDSData.KDSStepDataList.Add(updateKDSStepData)
 
                 For k As Double = 0 To selKDSPerStep.Value - 1
-                    terminalArr = j + 1 & "_" & k
+                    fieldSuffix = j + 1 & "_" & k
 
-                    If Request.Form("cboKDSKD_Step" & terminalArr) Is Nothing Then
+                    If Request.Form("cboKDSKD_Step" & fieldSuffix) Is Nothing Then
                         value = ""
                     Else
-                        value = Request.Form("cboKDSKD_Step" & terminalArr)
+                        value = Request.Form("cboKDSKD_Step" & fieldSuffix)
                     End If
                     kdsIDArr = Split(value, ",", , CompareMethod.Binary)
 
-                    If Request.Form("cboKDSPrinter_Step" & terminalArr) Is Nothing Then
+                    If Request.Form("cboKDSPrinter_Step" & fieldSuffix) Is Nothing Then
                         value = ""
                     Else
-                        value = Request.Form("cboKDSPrinter_Step" & terminalArr)
+                        value = Request.Form("cboKDSPrinter_Step" & fieldSuffix)
                     End If
                     kDSPrinterArr = Split(value, ",", , CompareMethod.Binary)
 
-                    If Request.Form("hdKDSInsertDate_Step" & terminalArr) Is Nothing Then
+                    If Request.Form("hdKDSInsertDate_Step" & fieldSuffix) Is Nothing Then
                         value = ""
                     Else
-                        value = Request.Form("hdKDSInsertDate_Step" & terminalArr)
+                        value = Request.Form("hdKDSInsertDate_Step" & fieldSuffix)
                     End If
                     kDSIDInsertDateArr = Split(value, ",", , CompareMethod.Binary)
 
