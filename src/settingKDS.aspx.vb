@@ -344,8 +344,7 @@ Public Class Preferences_settingKDS
 
         stb.Append("<thead><tr>")
 
-        sButtonString = "#"
-        stb.Append("<th align=""center"" width=""5%"">" & sButtonString & "</th>")
+        stb.Append("<th align=""center"" width=""5%"">#</th>")
 
         sButtonString = BackOfficeReport.GetLanguageText(dtLangData, 4, strLangColumnName, "Code")
         stb.Append("<th align=""center"" width=""8%"" >" & sButtonString & "</th>")
@@ -369,8 +368,7 @@ Public Class Preferences_settingKDS
         sButtonString = BackOfficeReport.GetLanguageText(dtLangData, 10, strLangColumnName, "Summary")
         stb.Append("<th align=""center"" >" & sButtonString & "</th>")
 
-        sButtonString = "</tr></thead>"
-        stb.Append(sButtonString)
+        stb.Append("</tr></thead>")
 
         For i = 0 To dtKDSSetting.Rows.Count - 1
             If dtKDSSetting.Rows(i)("AlreadyProcess") = 0 Then
@@ -425,7 +423,7 @@ Public Class Preferences_settingKDS
                 stb.Append(sButtonString)
 
                 For t = 0 To selKDSStep.Value - 1
-                    kdsStep = CInt(t + 1)
+                    kdsStep = t + 1
                     kdsRowData = dtKDSSetting.Select("ProductID = " & dtKDSSetting.Rows(i)("ProductID") _
                                                     & " AND KDSStep = " & kdsStep _
                                                     & " AND AlreadyProcess = 0 ")
@@ -503,14 +501,12 @@ Public Class Preferences_settingKDS
                                                     & " value=""" & kdsInsertDate & """ />"
                 stb.Append(sRowString)
                 '---------------------------------------------------------------
-                sButtonString = "</tr>"
-                stb.Append(sButtonString)
+                stb.Append("</tr>")
             End If
 
         Next
 
-        sButtonString = "</table> "
-        stb.Append(sButtonString)
+        stb.Append("</table> ")
 
         dvDisplaySetting.InnerHtml = stb.ToString
 
@@ -562,8 +558,7 @@ Public Class Preferences_settingKDS
 
         stb.Append("<select name='" & selectControlName & "' style=""width: 100px;"">")
 
-        computerName = "No KDS"
-        stb.Append("<option value='-99'>" & computerName & "</option>")
+        stb.Append("<option value='-99'>No KDS</option>")
 
         For i = 0 To dtKDS.Rows.Count - 1
             computerName = dtKDS.Rows(i)("ComputerName")
@@ -685,7 +680,7 @@ Public Class Preferences_settingKDS
                 updateKDSStepData = UpdateKDSStepSetting_Data.NewKDSStepData(kdsStepNo)
                 updateKDSData.KDSStepDataList.Add(updateKDSStepData)
 
-                For k As Double = 0 To selKDSPerStep.Value - 1
+                For k As Integer = 0 To selKDSPerStep.Value - 1
                     fieldSuffix = j + 1 & "_" & k
 
                     If Request.Form("cboKDSKD_Step" & fieldSuffix) Is Nothing Then
@@ -778,7 +773,6 @@ Public Class Preferences_settingKDS
         Else
             tempValue = Request.Form("hdKDSProductID")
         End If
-        strProductID = tempValue
 
         updateKDSProductID = Split(tempValue, ",", , CompareMethod.Binary)
 
