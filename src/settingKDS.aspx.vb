@@ -452,7 +452,7 @@ Public Class Preferences_settingKDS
                         End If
 
 
-                        sRowString = sRowString & CreateSelectElementForKDSID("cboKDSKD_Step" & kdsStep & "_" & j, dtKDS, kdsID) _
+                        sRowString = sRowString & CreateSelectElementForKDSID("cboKDSID_Step" & kdsStep & "_" & j, dtKDS, kdsID) _
                                                 & "<br>" _
                                                 & CreateSelectElementForKDSPrinter("cboKDSPrinter_Step" & kdsStep & "_" & j, dtPrinter, printerID)
                         stb.Append(sRowString)
@@ -683,10 +683,10 @@ Public Class Preferences_settingKDS
                 For k As Integer = 0 To selKDSPerStep.Value - 1
                     fieldSuffix = j + 1 & "_" & k
 
-                    If Request.Form("cboKDSKD_Step" & fieldSuffix) Is Nothing Then
+                    If Request.Form("cboKDSID_Step" & fieldSuffix) Is Nothing Then
                         value = ""
                     Else
-                        value = Request.Form("cboKDSKD_Step" & fieldSuffix)
+                        value = Request.Form("cboKDSID_Step" & fieldSuffix)
                     End If
                     kdsIDArr = Split(value, ",", , CompareMethod.Binary)
 
